@@ -1,5 +1,5 @@
 // Plays an ASCOM client's part for the Quantum driver.
-// Usage: Example.exe register | unregister | [setup] [POSITION...]
+// Usage: QuantumExample.exe register | unregister | [setup] [POSITION...]
 using System;
 using ASCOM;
 using ASCOM.DeviceInterface;
