@@ -48,18 +48,30 @@ public class FilterWheelTests
     }
 
     [Fact]
-    public void ConnectReadsNamesAndOffsetsAndMoves()
+    public void ConnectReadsNamesAndOffsets()
     {
         using (Plug("F99F SN1 1.0 L=0 R=10 G=20 B=-5 Ha=7"))
         {
             FilterWheel wheel = new FilterWheel();
             wheel.Connected = true;
+            Assert.True(wheel.Connected);
             Assert.Equal(new[] { "L", "R", "G", "B", "Ha" }, wheel.Names);
             Assert.Equal(new[] { 0, 10, 20, -5, 7 }, wheel.FocusOffsets);
+            wheel.Connected = false;
+            Assert.False(wheel.Connected);
+        }
+    }
+
+    [Fact]
+    public void MovesToThePosition()
+    {
+        using (Plug("F99F SN4 1.0 L=0 R=10 G=20 B=-5"))
+        {
+            FilterWheel wheel = new FilterWheel();
+            wheel.Connected = true;
             wheel.Position = 3;
             Assert.Equal(3, wheel.Position);
             wheel.Connected = false;
-            Assert.False(wheel.Connected);
         }
     }
 
