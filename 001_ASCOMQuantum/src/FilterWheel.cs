@@ -137,23 +137,25 @@ public class FilterWheel : ASCOM.DeviceInterface.IFilterWheelV2
             {
                 RegistryKey RegUsbDeviceKey = Registry.LocalMachine.OpenSubKey("SYSTEM\\CurrentControlSet\\Enum\\USB\\" + USB_Vid_Pid + "\\" + UsbSubKeyName);
                 sKeyDeviceLocation = (string) RegUsbDeviceKey.GetValue("FriendlyName");
-                // A FriendlyName shorter than USB_DeviceName makes Substring throw, which the
-                // empty catch below swallows, so the search ends early.
-                if ((sKeyDeviceLocation != null) && USB_DeviceName == sKeyDeviceLocation.Substring(0, USB_DeviceName.Length))
+                // Entries of other devices, or with no port parameters, are passed over.
+                if ((sKeyDeviceLocation != null) && sKeyDeviceLocation.StartsWith(USB_DeviceName, StringComparison.Ordinal))
                 {
                     RegistryKey RegDevicePortName = Registry.LocalMachine.OpenSubKey("SYSTEM\\CurrentControlSet\\Enum\\USB\\" + USB_Vid_Pid + "\\" + UsbSubKeyName + "\\Device Parameters\\");
                     foreach (string PortName in port)
                     {
                         // The registry can hold a port name for a device that is unplugged, so it
                         // is accepted only if that port is currently present.
-                        if (PortName == (string) RegDevicePortName.GetValue("PortName"))
+                        if ((RegDevicePortName != null) && PortName == (string) RegDevicePortName.GetValue("PortName"))
                         {
                             sGetPortName = (string) RegDevicePortName.GetValue("PortName");
                             break;
                         }
                     }
+                    RegDevicePortName?.Close();
                 }
+                RegUsbDeviceKey.Close();
             }
+            LocalMachine2.Close();
         }
         catch {}
         return (sGetPortName);
@@ -223,6 +225,7 @@ public class FilterWheel : ASCOM.DeviceInterface.IFilterWheelV2
             }
             catch (Exception ex)
             {
+                SPort.Close();
                 throw ex;
             }
             // The reply starts with 'N' and then the filter count as a single digit, e.g. "N4"
@@ -242,11 +245,18 @@ public class FilterWheel : ASCOM.DeviceInterface.IFilterWheelV2
         else
         // switch off device, close connection
         {
-            // Tells the unit to disconnect and waits for its reply before the port is closed.
+            // Tells the unit to disconnect and waits for its reply before the port is closed; the
+            // port is closed even if no reply comes before the timeout.
             SPort.WriteLine("DS\r\n");
 
             // Read back the reply and Timeout if any
-            SPRead = SPort.ReadLine();
+            try
+            {
+                SPRead = SPort.ReadLine();
+            }
+            catch (TimeoutException)
+            {
+            }
 
             SPort.Close();
         }
@@ -417,6 +427,10 @@ public class FilterWheel : ASCOM.DeviceInterface.IFilterWheelV2
 
   public void Dispose()
   {
+    if ((SPort != null) && SPort.IsOpen)
+    {
+      Connected = false;
+    }
   }
 
 #endregion

@@ -2,7 +2,9 @@
 using System;
 using System.Diagnostics;
 using System.IO;
+using System.IO.Ports;
 using System.Linq;
+using System.Reflection;
 using System.Windows.Forms;
 using ASCOM.Quantum;
 using Microsoft.Win32;
@@ -124,6 +126,27 @@ public class FilterWheelTests
     {
         var error = Assert.Throws<ASCOM.DriverException>(() => new FilterWheel().Connected = true);
         Assert.Contains("Quantum Filter Wheel NOT found!", error.Message);
+    }
+
+    [Fact]
+    public void ConnectReleasesThePortWhenTheWheelDoesNotAnswer()
+    {
+        using (Plug("F99F SN5 1.0 L=0 R=10"))
+        {
+            FilterWheel wheel = new FilterWheel();
+            Process.Start("pkill", "-STOP -f QuantumWheel.exe").WaitForExit();
+            try
+            {
+                Assert.Throws<TimeoutException>(() => wheel.Connected = true);
+            }
+            finally
+            {
+                Process.Start("pkill", "-CONT -f QuantumWheel.exe").WaitForExit();
+            }
+            Assert.False(wheel.Connected);
+            SerialPort port = (SerialPort)typeof(FilterWheel).GetField("SPort", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(wheel);
+            Assert.False(port.IsOpen);
+        }
     }
 
     [Fact]
