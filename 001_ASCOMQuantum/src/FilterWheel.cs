@@ -125,20 +125,20 @@ public class FilterWheel : ASCOM.DeviceInterface.IFilterWheelV2
 
     private string GetCOMPort(string USB_Vid_Pid)
     {
-        string sKeyDeviceLocation;
+        string sKeyFriendlyName;
         // "COMNF" is the not-found marker that HW_Connect checks for; it is returned if no match
         // is found or any registry step throws.
         string sGetPortName = "COMNF";
         string[] port = SerialPort.GetPortNames();
         try 
         {
-            RegistryKey LocalMachine2 = Registry.LocalMachine.OpenSubKey("SYSTEM\\CurrentControlSet\\Enum\\USB\\" + USB_Vid_Pid);
-            foreach (string UsbSubKeyName in LocalMachine2.GetSubKeyNames())
+            RegistryKey RegUsbVidPidKey = Registry.LocalMachine.OpenSubKey("SYSTEM\\CurrentControlSet\\Enum\\USB\\" + USB_Vid_Pid);
+            foreach (string UsbSubKeyName in RegUsbVidPidKey.GetSubKeyNames())
             {
                 RegistryKey RegUsbDeviceKey = Registry.LocalMachine.OpenSubKey("SYSTEM\\CurrentControlSet\\Enum\\USB\\" + USB_Vid_Pid + "\\" + UsbSubKeyName);
-                sKeyDeviceLocation = (string) RegUsbDeviceKey.GetValue("FriendlyName");
+                sKeyFriendlyName = (string) RegUsbDeviceKey.GetValue("FriendlyName");
                 // Entries of other devices, or with no port parameters, are passed over.
-                if ((sKeyDeviceLocation != null) && sKeyDeviceLocation.StartsWith(USB_DeviceName, StringComparison.Ordinal))
+                if ((sKeyFriendlyName != null) && sKeyFriendlyName.StartsWith(USB_DeviceName, StringComparison.Ordinal))
                 {
                     RegistryKey RegDevicePortName = Registry.LocalMachine.OpenSubKey("SYSTEM\\CurrentControlSet\\Enum\\USB\\" + USB_Vid_Pid + "\\" + UsbSubKeyName + "\\Device Parameters\\");
                     foreach (string PortName in port)
@@ -155,7 +155,7 @@ public class FilterWheel : ASCOM.DeviceInterface.IFilterWheelV2
                 }
                 RegUsbDeviceKey.Close();
             }
-            LocalMachine2.Close();
+            RegUsbVidPidKey.Close();
         }
         catch {}
         return (sGetPortName);
