@@ -110,8 +110,6 @@ public class FilterWheel : ASCOM.DeviceInterface.IFilterWheelV2
 		  HW_Connect(true);
          HW_Set_Offset();
 	      HW_Connect(false);
-         // This return is the last step either way and has no further effect.
-         return;
 	    }
        else
        {
